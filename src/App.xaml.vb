@@ -1,0 +1,12 @@
+Imports System.Windows
+
+''' <summary>
+''' The startup window comes from StartupUri in App.xaml.
+''' </summary>
+Public Class Application
+
+    ' Application-level events, such as Startup, Exit, and DispatcherUnhandledException
+
+    ' can be handled in this file.
+
+End Class
