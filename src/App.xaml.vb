@@ -9,4 +9,9 @@ Public Class Application
 
     ' can be handled in this file.
 
+    ''' <summary>
+    ''' My.Application.Info: the name, version and folder of this program.
+    ''' </summary>
+    Public ReadOnly Property Info As New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(GetType(Application).Assembly)
+
 End Class

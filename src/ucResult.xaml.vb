@@ -5,7 +5,6 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Threading
 Imports CommonName
-Imports CommonNameScanner.My
 
 ' <summary>
 ' This control contains a table which is filled with data about each profile that may contain a possible common name.
@@ -17,7 +16,7 @@ Partial Public Class ucResult
 
 
     Private m_ExclusionFile As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData),
-                      "Solnovia Ixvaza\CommonNameScanner\Exclusions.txt")
+                      "Example Author\CommonNameScanner\Exclusions.txt")
     Private m_Exclusions As New List(Of String)
     ' An instance of the CommonName-class
     Private m_objCommonName As clsCommonNames
@@ -147,7 +146,7 @@ Partial Public Class ucResult
             saveDialog.Filter = "Csv files|*.csv"
             saveDialog.FilterIndex = 0
             saveDialog.Title = "Save the result to file"
-            If saveDialog.ShowDialog Then
+            If saveDialog.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 Dim sb As New StringBuilder
                 sb.AppendLine("ID;Coll#;Title;Credit;Credited function;Possible common names")
                 ' Every table row is exported regardless of filter, sort or Hidden, and only the

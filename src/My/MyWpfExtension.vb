@@ -64,7 +64,6 @@ Namespace My
         ''' Backs My.Windows: one default instance per window type, created on demand through the
         ''' properties below.
         ''' </summary>
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")>
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)>
         Friend NotInheritable Class MyWindows
 
