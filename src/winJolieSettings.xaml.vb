@@ -39,11 +39,8 @@ Public Class winJolieSettings
                 Exit Sub
             End If
             clsSettings.UseLocalIP = Me.chkUseLocalIP.IsChecked.Value
-            If clsSettings.UseLocalIP Then
-                clsSettings.IpAddress = clsSettings.GetIpAddress
-            Else
-                clsSettings.IpAddress = Me.txtIpAddress.Text
-            End If
+            ' With Use local IP ticked, the box already holds the local IP and can't be edited.
+            clsSettings.IpAddress = Me.txtIpAddress.Text
             clsSettings.PortNum = intPort
             ' Kept only when the plugin answers at the new address, so the status bar tells the
             ' truth.

@@ -56,7 +56,6 @@ Public Class ProData
             Loop
         End Using
         If intLast <> 100 Then ReportProgress(100)
-        MyBase.OnDoWork(e)
     End Sub
 
 End Class
