@@ -84,6 +84,9 @@ Public Class MainWindow
             ' Initiate the result object, only one datasource is in use at each time.
             objResult.Clear()
 
+            ' Prevent user from clicking any buttons
+            mnuMain.IsEnabled = False
+
             ' Prepare processing from beginning
             m_objData = New ProData
             AddHandler m_objData.ProgressChanged, AddressOf objData_ProgressChanged
@@ -339,7 +342,7 @@ Public Class MainWindow
                 ' Only add actors that have a common name recognized
                 If (colActors.Count > 0) Then
                     ' Don't want to mark people that are already correct
-                    If colActors.Count = 1 AndAlso colActors.Item(0).Split("|"c)(0) = strName Then
+                    If colActors.Count = 1 AndAlso colActors.Item(0).Split("|"c)(0) = strName.Replace(",", Chr(27)) Then
                         ' Skip
                     Else
                         ' Add title names in a prefered form, that is reversed and short names resolved
@@ -406,6 +409,9 @@ Public Class MainWindow
         ' The grid is bound only once every row has been added.
         objResult.SetItemsSource()
 
+        ' Make mainmenu active; it stays off while a file loads and its scan runs
+        mnuMain.IsEnabled = True
+
     End Sub
 
 #End Region
@@ -457,9 +463,6 @@ Public Class MainWindow
                 mnuShowProcessing.Header = $"{m_Dict.Count} profiles loaded."
                 pbarLoad.Value = 100
             End If
-
-            ' Make mainmenu active
-            mnuMain.IsEnabled = True
 
             ' The scan starts only after loading completes, and runs even when loading was
             ' cancelled.

@@ -257,11 +257,14 @@ Public Class clsJolie
     End Sub
 
     Public Shared Sub RunCommandFile(ByVal CommandFile As String)
-        ' A failed trigger is reported, but the path is still typed into whatever window has
-        ' focus.
+        ' A failed trigger, or no reply at all, is reported, and the path is then not typed.
         Dim tcp = GetResult("?cmd=""trigger""&form=""main""&menu=""mainform""&menupath=""File""&menuitem=""Run Command File...""")
-        If tcp.HTTPResult <> "200" Then
+        If tcp Is Nothing Then
+            clsError.ShowError("HTTPJolie did not answer!")
+            Exit Sub
+        ElseIf tcp.HTTPResult <> "200" Then
             clsError.ShowError(tcp.Description)
+            Exit Sub
         End If
 
         AutoItX.Send(CommandFile, 0)

@@ -62,9 +62,12 @@ Public Class clsProfiler
                         AutoItX.Sleep(10)
                         AutoItX.Send(ExportCommands)
                         AutoItX.Sleep(10)
-                        ' Waits up to 10 seconds for the command dialog. The path is typed even if
-                        ' the dialog never appears.
-                        AutoItX.WinWait(CommandWindowTitle,, 10)
+                        ' Waits up to 10 seconds for the command dialog. Without it the path is not
+                        ' typed.
+                        If AutoItX.WinWait(CommandWindowTitle,, 10) = 0 Then
+                            clsError.ShowError("Could not find command window!")
+                            Exit Sub
+                        End If
                         AutoItX.Sleep(10)
                         AutoItX.Send(CommandFile)
                         AutoItX.Send(vbCrLf)
@@ -147,7 +150,8 @@ Public Class clsProfiler
     Private Shared Sub m_bgw_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles m_bgw.DoWork
 
         Try
-            BringWindowToFront()
+            ' Without the profiler window the id is not handed on, so no keys are sent.
+            If Not BringWindowToFront() Then Exit Sub
             System.Threading.Thread.Sleep(500)
             e.Result = e.Argument
 
@@ -161,8 +165,9 @@ Public Class clsProfiler
         Try
             Dim pid As String = e.Result
             m_bgw = Nothing
+            If pid Is Nothing Then Exit Sub
 
-            ' Sends Alt+F10, then after 300 ms types the id and Enter into whatever has focus.
+            ' Sends Alt+F10 to the profiler window, then after 300 ms types the id and Enter.
             AutoItX.Send("!{F10}")
             AutoItX.Sleep(300)
             AutoItX.Send(pid & vbCrLf)

@@ -39,11 +39,16 @@ Public Class clsSettings
             UseHttpJolie = CBool(RegKey.GetValue(cUseHttpJolie, "True"))
             PortNum = CInt(RegKey.GetValue(cPortNum, "41415"))
             ' With UseLocalIP set, any stored address is ignored and the current interface address
-            ' is used instead.
+            ' is used instead; without a route the stored address is kept. The interface address
+            ' is the default only when no address is stored.
             If UseLocalIP Then
-                IpAddress = GetIpAddress()
+                Try
+                    IpAddress = GetIpAddress()
+                Catch ex As SocketException
+                    IpAddress = RegKey.GetValue(cIpAddress, String.Empty).ToString()
+                End Try
             Else
-                IpAddress = RegKey.GetValue(cIpAddress, GetIpAddress()).ToString()
+                IpAddress = If(RegKey.GetValue(cIpAddress), GetIpAddress()).ToString()
             End If
             With WinPos
                 .State = CType(CInt(RegKey.GetValue(cState, WindowState.Maximized)), WindowState)

@@ -65,17 +65,20 @@ Public Class clsUpdate
                 Return False
             End Try
             reader = New StreamReader(stream)
-            Dim VerPair() As String
-            ' Each line must split into exactly two tokens, name and version. Other lines are
-            ' skipped. A repeated name makes Add throw, which stops reading, and the result then
-            ' tells whether any earlier line was added.
-            Do While reader.Peek >= 0
-                VerPair = reader.ReadLine.Split
-                If VerPair.Count = 2 Then
-                    dict.Add(VerPair(0), VerPair(1))
-                    result = True
-                End If
-            Loop
+            ' Closing the reader closes the response stream and its connection, also on an error.
+            Using reader
+                Dim VerPair() As String
+                ' Each line must split into exactly two tokens, name and version. Other lines are
+                ' skipped. A repeated name makes Add throw, which stops reading, and the result then
+                ' tells whether any earlier line was added.
+                Do While reader.Peek >= 0
+                    VerPair = reader.ReadLine.Split
+                    If VerPair.Count = 2 Then
+                        dict.Add(VerPair(0), VerPair(1))
+                        result = True
+                    End If
+                Loop
+            End Using
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try

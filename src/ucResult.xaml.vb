@@ -78,6 +78,8 @@ Partial Public Class ucResult
     ' <summary>
     Public Sub Clear()
         Try
+            ' Hidden rows are saved first, as on closing, so a new scan doesn't lose them.
+            SaveExclusions()
             ' The columns are kept. The grid stays empty until SetItemsSource runs again.
             m_Table.Rows.Clear()
             grdResult.ItemsSource = Nothing
