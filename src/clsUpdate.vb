@@ -86,20 +86,20 @@ Public Class clsUpdate
     End Function
 
     ''' <summary>
-    ''' ServerVersion holds the running version and CurrentProgVersion the listed one. For example,
+    ''' Compares the running version with the listed one, part by part. For example,
     ''' 1.4.2 against listed 1.5.0 gives True at the second part, and equal versions give False. A
     ''' non-numeric part, or fewer than three parts, ends in False.
     ''' </summary>
     Private Shared Function NewExists(ProgName As String, CurrentVersion As String) As Boolean
         Try
-            Dim ServerVersion() As String = CurrentVersion.Split("."c)
-            Dim CurrentProgVersion() As String = dict(ProgName).Split("."c)
-            If CInt(ServerVersion(0)) > CInt(CurrentProgVersion(0)) Then Return False
-            If CInt(ServerVersion(0)) < CInt(CurrentProgVersion(0)) Then Return True
-            If CInt(ServerVersion(1)) > CInt(CurrentProgVersion(1)) Then Return False
-            If CInt(ServerVersion(1)) < CInt(CurrentProgVersion(1)) Then Return True
-            If CInt(ServerVersion(2)) > CInt(CurrentProgVersion(2)) Then Return False
-            If CInt(ServerVersion(2)) < CInt(CurrentProgVersion(2)) Then Return True
+            Dim CurrentProgVersion() As String = CurrentVersion.Split("."c)
+            Dim ServerVersion() As String = dict(ProgName).Split("."c)
+            If CInt(CurrentProgVersion(0)) > CInt(ServerVersion(0)) Then Return False
+            If CInt(CurrentProgVersion(0)) < CInt(ServerVersion(0)) Then Return True
+            If CInt(CurrentProgVersion(1)) > CInt(ServerVersion(1)) Then Return False
+            If CInt(CurrentProgVersion(1)) < CInt(ServerVersion(1)) Then Return True
+            If CInt(CurrentProgVersion(2)) > CInt(ServerVersion(2)) Then Return False
+            If CInt(CurrentProgVersion(2)) < CInt(ServerVersion(2)) Then Return True
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
