@@ -52,7 +52,7 @@ Public Class MainWindow
                 m_objData = New ProData
                 ' Handlers are attached to each new ProData; the previous instance is replaced.
                 AddHandler m_objData.ProgressChanged, AddressOf objData_ProgressChanged
-                AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkedCompleted
+                AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkerCompleted
 
                 ' Show initial status in menubar
                 mnuShowProcessing.Header = "Loading the xml file"
@@ -90,7 +90,7 @@ Public Class MainWindow
             ' Prepare processing from beginning
             m_objData = New ProData
             AddHandler m_objData.ProgressChanged, AddressOf objData_ProgressChanged
-            AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkedCompleted
+            AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkerCompleted
 
             ' Get the exported collection
             Dim strName As String = Path.GetFileNameWithoutExtension(Path.GetRandomFileName)
@@ -198,8 +198,8 @@ Public Class MainWindow
             Dim blnTopMostState As Boolean = Topmost
             Topmost = False
 
-            Dim x As New winJolieSettings
-            Dim blnState As Boolean? = x.ShowDialog
+            Dim objJolieSettings As New winJolieSettings
+            Dim blnState As Boolean? = objJolieSettings.ShowDialog
             ' A cancelled or closed dialog returns False or Nothing, and both skip the status
             ' refresh.
             If blnState Then ShowJolieStatus()
@@ -346,7 +346,7 @@ Public Class MainWindow
                         ' Skip
                     Else
                         ' Add title names in a prefered form, that is reversed and short names resolved
-                        Dim strActors As String = $"{String.Join(", ", colActors.ToArray)}"
+                        Dim strActors As String = String.Join(", ", colActors)
 
                         ' Add results to listviewitem
                         objResult.AddData(objProfile.ID,
@@ -376,7 +376,7 @@ Public Class MainWindow
                         ' Skip
                     Else
                         ' Add title names in a preferred form, that is reversed and short names resolved
-                        Dim strCredits As String = $"{String.Join(", ", colCredits.ToArray)}"
+                        Dim strCredits As String = String.Join(", ", colCredits)
 
                         ' Add results to listview
                         objResult.AddData(objProfile.ID,
@@ -447,7 +447,7 @@ Public Class MainWindow
 
     End Sub
 
-    Private Sub objData_RunWorkedCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
+    Private Sub objData_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
 
         Try
 
@@ -578,7 +578,7 @@ Public Class MainWindow
             '***********************************************************************************
             m_objCommonName.Load()
 
-            ' Set common name object so that WriteErrorExclusions can be executed correctly when needed
+            ' Set common name object so that GetLinks can find the forum links
             objResult.objCommonName = m_objCommonName
 
             '***********************************************************************************
