@@ -98,9 +98,9 @@ Public Class clsSettings
     Public Shared Function GetIpAddress() As String
         Dim result As String
 
-        Using sack As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.IP)
-            sack.Connect("8.8.8.8", 65530)
-            Dim Endpoint As System.Net.IPEndPoint = CType(sack.LocalEndPoint, System.Net.IPEndPoint)
+        Using udpSocket As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.IP)
+            udpSocket.Connect("8.8.8.8", 65530)
+            Dim Endpoint As System.Net.IPEndPoint = CType(udpSocket.LocalEndPoint, System.Net.IPEndPoint)
             result = Endpoint.Address.ToString()
         End Using
 

@@ -184,8 +184,8 @@ Partial Public Class ucResult
                     Dim ID As String = dr("ID")
                     Dim Title As String = dr("Title")
                     Dim Credit As String = dr("Credit")
-                    Dim Funk As String = dr("Role")
-                    sb.AppendLine($"{ID}|{Title}|{Credit}|{Funk}")
+                    Dim Role As String = dr("Role")
+                    sb.AppendLine($"{ID}|{Title}|{Credit}|{Role}")
                 End If
             Next
             If sb.Length > 0 Then
@@ -203,22 +203,19 @@ Partial Public Class ucResult
         Try
             If m_Table IsNot Nothing Then
                 If rboAll.IsChecked Then
-                    Dim dt1 As DataView = New DataView(m_Table, Nothing, m_Sorting, DataViewRowState.CurrentRows)
                     ' The count passed on includes rows collapsed by the Hidden trigger, because
                     ' they remain items of the view.
-                    grdResult.ItemsSource = dt1
+                    grdResult.ItemsSource = New DataView(m_Table, Nothing, m_Sorting, DataViewRowState.CurrentRows)
                     ' Display the amount of caption titles
                     RaiseEvent NumSelected(grdResult.Items.Count)
                 ElseIf rboBY.IsChecked Then
                     ' A "(" anywhere in Common marks an entry as having a forum user. The other
                     ' filter takes the complement.
-                    Dim dt2 As DataView = New DataView(m_Table, "Common LIKE '*(*'", m_Sorting, DataViewRowState.CurrentRows)
-                    grdResult.ItemsSource = dt2
+                    grdResult.ItemsSource = New DataView(m_Table, "Common LIKE '*(*'", m_Sorting, DataViewRowState.CurrentRows)
                     ' Display the amount of caption titles
                     RaiseEvent NumSelected(grdResult.Items.Count)
                 Else
-                    Dim dt3 As DataView = New DataView(m_Table, "Common NOT LIKE '*(*'", m_Sorting, DataViewRowState.CurrentRows)
-                    grdResult.ItemsSource = dt3
+                    grdResult.ItemsSource = New DataView(m_Table, "Common NOT LIKE '*(*'", m_Sorting, DataViewRowState.CurrentRows)
                     ' Display the amount of caption titles
                     RaiseEvent NumSelected(grdResult.Items.Count)
                 End If

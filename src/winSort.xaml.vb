@@ -55,7 +55,7 @@ Public Class winSort
         CType(sender, Button).IsEnabled = False
     End Sub
 
-    Private Sub BtnAddFunction_Click(sender As Object, e As RoutedEventArgs) Handles btnAddFunction.Click
+    Private Sub btnAddFunction_Click(sender As Object, e As RoutedEventArgs) Handles btnAddFunction.Click
         ' The Function button writes the field name Role.
         Me.AddToSort("Role", Me.rbFunctionASC.IsChecked.Value)
         CType(sender, Button).IsEnabled = False
