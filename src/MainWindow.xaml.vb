@@ -431,7 +431,7 @@ Public Class MainWindow
 
 #End Region
 
-#Region "ObjProfiler events"
+#Region "ProData events"
 
     Private Sub objData_ProgressChanged(sender As Object, e As ProgressChangedEventArgs)
 
